@@ -8,71 +8,15 @@ namespace RSSG2000
     /// DllNotFoundException at that call rather than at startup. SetLastError lets the caller read
     /// Marshal.GetLastWin32Error right after a failing call.
     /// </summary>
-    public class DLL
+    public partial class DLL
     {
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Open(byte ComNo, byte bChannel, byte MaxSG2000Count, RegistCallback pRegistFunc);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Close(uint hCom);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Start(uint hCom);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Stop(uint hCom);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Reset(uint hCom);
-        /// <summary>
-        /// Byte arrays go across as a pointer to the first element, and no length is passed. Each
-        /// array must be at least as long as the library reads or writes.
-        /// </summary>
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetVersion(uint hCom, byte[] pMacAdrs, byte[] pVersion);
-        /// <summary>
-        /// The RSSI value is written to an sbyte, so readings are signed. The caller supplies the
-        /// address from a fixed or stack local.
-        /// </summary>
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern unsafe uint RSSG2000GetRSSI(uint hCom, byte[] pMacAdrs, sbyte* pRSSI);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern unsafe uint RSSG2000GetTemp(uint hCom, byte[] pMacAdrs, double* pTemp, double* pHumidity);
-        /// <summary>
-        /// Notify is marshaled as a 4-byte Win32 BOOL by default. The two lengths are passed
-        /// separately from the arrays and must not exceed the arrays' real sizes.
-        /// </summary>
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static unsafe extern uint RSSG2000SendRecv(uint hCom, uint* pStatus, byte[] pMacAdrs, byte[] pSendData, uint SendDataLength, byte[] pRecvData, uint RecvDataLength, bool Notify);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetCount(uint hCom);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetMacAdrs(uint hCom, byte[] pMacAdrs);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000RegistMacAdrs(uint hCom, byte[] pMacAdrs);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000DeleteMacAdrs(uint hCom, byte[] pMacAdrs);
-        /// <summary>
-        /// These getters take no handle and no length. Each fills the caller's buffer, so the
-        /// buffer must be sized to what the library writes.
-        /// </summary>
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetAlarmData(byte[] pAlarmData);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetTimerData(byte[] pOneShotData);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetRecvData(byte[] pRecvData);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetTriggerData(byte[] pTriggerData);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetErrorData(byte[] pErrorData);
-        [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000GetRegistData(byte[] pRegistData);
-        /// <summary>
-        /// The delegate reaches native code only as a function pointer. Keep a managed reference to
-        /// it for as long as the library may call it. Otherwise the garbage collector can reclaim
-        /// it, and the next callback jumps into freed memory.
-        /// </summary>
-        public unsafe delegate void RegistCallback(byte* pData);
 
 
         // RPi-GP10 Function
+        /// <summary>
+        /// Trigger and error callbacks stay registered for this node until RPiGP10Close; keep both
+        /// delegates alive until then.
+        /// </summary>
         [DllImport("RSSG2000", SetLastError = true)]
         public static extern uint RPiGP10Open(uint hCom, byte[] pMacAdrs, TriggerCallback pTriggerFunc, ErrorCallback pErrorFunc);
         [DllImport("RSSG2000", SetLastError = true)]
@@ -101,6 +45,10 @@ namespace RSSG2000
 
         // RPi-GP40の定義
         // A/D変換
+        /// <summary>
+        /// Three callbacks are registered at once for the analog board; each delegate must outlive
+        /// the open session.
+        /// </summary>
         [DllImport("RSSG2000", SetLastError = true)]
 		public static extern uint RPiGP40Open(
             uint hCom, 
@@ -200,6 +148,9 @@ namespace RSSG2000
 		/// <summary>
 		/// This struct uses the default sequential layout: eight 16-bit values, 16 bytes, in
 		/// declared order. Reordering the fields changes which slot the library sees each value in.
+		/// GP40Setting
+		/// sizes its threshold offsets from this, so adding or widening a field breaks that struct
+		/// and every pointer passed as pChData.
 		/// </summary>
 		public struct RsUshortData
 		{
@@ -398,6 +349,9 @@ namespace RSSG2000
 
         // RPi-GP90の定義
         // PWM Control
+        /// <summary>
+        /// Only an error callback is taken here; the PWM board reports no data events.
+        /// </summary>
         [DllImport("RSSG2000", SetLastError = true)]
         public static extern uint RPiGP90Open(
             uint hCom,
@@ -427,6 +381,9 @@ namespace RSSG2000
             GP90PulseSetting SettingData
             );
 
+        /// <summary>
+        /// A single ushort is written through pwData.
+        /// </summary>
         [DllImport("RSSG2000", SetLastError = true)]
         public static unsafe extern uint RPiGP90GetStatus(
             uint hCom,
@@ -460,6 +417,8 @@ namespace RSSG2000
         /// <summary>
         /// The struct is nine bytes: Channel at 0, then four 16-bit values at 1, 3, 5 and 7. Size
         /// must stay 9 so the by-value copy matches what the library reads.
+        /// Default sequential layout
+        /// would pad after Channel and break the native view, so the offsets must stay explicit.
         /// </summary>
         [StructLayout(LayoutKind.Explicit, CharSet = CharSet.Ansi, Size = 9)]
         public struct GP90PulseSetting

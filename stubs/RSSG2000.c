@@ -65,7 +65,7 @@ typedef struct {
 } node;
 
 static uint32_t handle, last_handle;
-static int started, max_nodes, node_count;
+static int max_nodes, node_count;
 static callback regist;
 static node nodes[MAX_NODES];
 static uint8_t regist_data[BLOCK], trigger_data[BLOCK], timer_data[BLOCK], alarm_data[BLOCK],
@@ -92,7 +92,8 @@ static void fire(callback cb, uint8_t *block, const uint8_t *mac, const void *da
 {
     memset(block, 0, BLOCK);
     memcpy(block, mac, 8);
-    memcpy(block + 8, data, length);
+    if (length)
+        memcpy(block + 8, data, length);
     if (cb)
         cb(block);
 }
@@ -140,7 +141,7 @@ uint32_t RSSG2000Open(uint8_t ComNo, uint8_t bChannel, uint8_t MaxSG2000Count, c
     handle = ++last_handle;
     max_nodes = MaxSG2000Count;
     regist = pRegistFunc;
-    node_count = started = 0;
+    node_count = 0;
     return handle;
 }
 
@@ -149,7 +150,7 @@ uint32_t RSSG2000Close(uint32_t hCom)
     if (!handle || hCom != handle)
         return E_HANDLE;
     handle = 0;
-    node_count = started = 0;
+    node_count = 0;
     regist = NULL;
     return OK;
 }
@@ -158,9 +159,8 @@ uint32_t RSSG2000Start(uint32_t hCom)
 {
     if (!handle || hCom != handle)
         return E_HANDLE;
-    started = 1;
     const char *list = getenv("RSSG2000_NODES");
-    while (list && *list && started) {
+    while (list && *list) {
         uint8_t mac[8];
         char digits[3] = { 0 };
         int i = 0;
@@ -168,7 +168,7 @@ uint32_t RSSG2000Start(uint32_t hCom)
             memcpy(digits, list + 2 * i, 2);
             mac[i] = (uint8_t)strtoul(digits, NULL, 16);
         }
-        if (i == 8 && node_count < max_nodes)
+        if (i == 8)
             add_node(mac);
         list = strchr(list, ',');
         list = list ? list + 1 : NULL;
@@ -180,7 +180,6 @@ uint32_t RSSG2000Stop(uint32_t hCom)
 {
     if (!handle || hCom != handle)
         return E_HANDLE;
-    started = 0;
     return OK;
 }
 
@@ -191,6 +190,12 @@ uint32_t RSSG2000Reset(uint32_t hCom)
     node_count = 0;
     return OK;
 }
+
+/* Finds the node pMacAdrs names as n, or returns the failure. */
+#define NODE \
+    node *n; \
+    uint32_t r = lookup(hCom, pMacAdrs, &n); \
+    if (r) return r;
 
 /* ---- Node table ---- */
 
@@ -203,10 +208,7 @@ uint32_t RSSG2000RegistMacAdrs(uint32_t hCom, const uint8_t *pMacAdrs)
 
 uint32_t RSSG2000DeleteMacAdrs(uint32_t hCom, const uint8_t *pMacAdrs)
 {
-    node *n;
-    uint32_t r = lookup(hCom, pMacAdrs, &n);
-    if (r)
-        return r;
+    NODE
     memmove(n, n + 1, (size_t)(&nodes[--node_count] - n) * sizeof *n);
     return OK;
 }
@@ -229,10 +231,7 @@ uint32_t RSSG2000GetMacAdrs(uint32_t hCom, uint8_t *pMacAdrs)
 
 uint32_t RSSG2000GetVersion(uint32_t hCom, const uint8_t *pMacAdrs, uint8_t *pVersion)
 {
-    node *n;
-    uint32_t r = lookup(hCom, pMacAdrs, &n);
-    if (r)
-        return r;
+    NODE
     pVersion[0] = (uint8_t)('1' + n->mac[7] % 9);
     pVersion[1] = '.';
     pVersion[2] = (uint8_t)('0' + n->mac[6] % 10);
@@ -242,10 +241,7 @@ uint32_t RSSG2000GetVersion(uint32_t hCom, const uint8_t *pMacAdrs, uint8_t *pVe
 
 uint32_t RSSG2000GetRSSI(uint32_t hCom, const uint8_t *pMacAdrs, int8_t *pRSSI)
 {
-    node *n;
-    uint32_t r = lookup(hCom, pMacAdrs, &n);
-    if (r)
-        return r;
+    NODE
     int sum = 0;
     for (int i = 0; i < 8; i++)
         sum += n->mac[i];
@@ -255,10 +251,7 @@ uint32_t RSSG2000GetRSSI(uint32_t hCom, const uint8_t *pMacAdrs, int8_t *pRSSI)
 
 uint32_t RSSG2000GetTemp(uint32_t hCom, const uint8_t *pMacAdrs, double *pTemp, double *pHumidity)
 {
-    node *n;
-    uint32_t r = lookup(hCom, pMacAdrs, &n);
-    if (r)
-        return r;
+    NODE
     *pTemp = 15.0 + n->mac[7] % 200 / 10.0;
     *pHumidity = 30.5 + n->mac[6] % 50;
     return OK;
@@ -268,10 +261,7 @@ uint32_t RSSG2000SendRecv(uint32_t hCom, uint32_t *pStatus, const uint8_t *pMacA
                               uint32_t SendDataLength, uint8_t *pRecvData, uint32_t RecvDataLength, int32_t Notify)
 {
     (void)Notify;
-    node *n;
-    uint32_t r = lookup(hCom, pMacAdrs, &n);
-    if (r)
-        return r;
+    NODE
     uint32_t count = SendDataLength < RecvDataLength ? SendDataLength : RecvDataLength;
     memcpy(pRecvData, pSendData, count);
     *pStatus = count;

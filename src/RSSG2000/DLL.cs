@@ -17,7 +17,7 @@ namespace RSSG2000
         /// handed over here, so it must stay reachable until RSSG2000Close.
         /// </summary>
         [DllImport("RSSG2000", SetLastError = true)]
-        public static extern uint RSSG2000Open(byte ComNo, byte bChannel, byte MaxSG2000Count, RSSG2000.DLL.RegistCallback pRegistFunc);
+        public static extern uint RSSG2000Open(byte ComNo, byte bChannel, byte MaxSG2000Count, RegistCallback pRegistFunc);
         [DllImport("RSSG2000", SetLastError = true)]
         public static extern uint RSSG2000Close(uint hCom);
         [DllImport("RSSG2000", SetLastError = true)]
